@@ -13,8 +13,8 @@ namespace sample1
         /// </summary>
         private static string SampleFolder = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + @"\";
         /// <summary>
-        /// Buffered writer that is never closed; Main's Flush is what puts the text on disk, so any
-        /// exit path that skips it loses the result file.
+        /// Buffered writer that is never closed; Main's Flush, in a finally block, puts the text on
+        /// disk on every exit path.
         /// </summary>
         private static TextWriter Output = new StreamWriter(SampleFolder + "sample_result.txt");
 
@@ -79,8 +79,10 @@ namespace sample1
             {
                 Output.WriteLine("{0}. (Error Code {1})", ex.Message, ex.Number);
             }
-
-            Output.Flush();
+            finally
+            {
+                Output.Flush();
+            }
         }
     }
 }
