@@ -21,13 +21,13 @@ Public Class SampleTests
             File.Copy(bmp, VbData & Path.GetFileName(bmp))
         Next
         If database IsNot Nothing Then File.WriteAllText(VbDir & "idkit.db", database)
-        Dim console0 = Console.Out
+        Dim originalOut = Console.Out
         Using closer As New Timer With {.Interval = 300, .Enabled = True}
             AddHandler closer.Tick, Sub() Array.ForEach(Application.OpenForms.Cast(Of Form).ToArray(), Sub(f) f.Close())
             Try
                 Assembly.Load("App").EntryPoint.Invoke(Nothing, Nothing)
             Finally
-                Console.SetOut(console0)
+                Console.SetOut(originalOut)
             End Try
         End Using
         Return ReadShared(VbDir & "output.txt")
